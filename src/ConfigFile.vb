@@ -40,12 +40,13 @@ Public Class ConfigFile
     Public Sub Load(pathName As String, defaultXml As String)
         _XmlDoc = New XmlDocument
         _PathName = pathName
-        ' Any load failure, whether the file is missing, the XML is malformed or access is denied,
-        ' falls back to default content. _PathName is still kept, so a later Save(Nothing) writes
-        ' to the original path. A malformed defaultXml makes LoadXml throw out of the Catch.
+        ' Only a file that isn't there falls back to default content. _PathName is still kept, so a
+        ' later Save(Nothing) writes to the original path. An existing file that is malformed or
+        ' can't be read throws, so that no later Save replaces it with defaults. A malformed
+        ' defaultXml makes LoadXml throw out of the Catch.
         Try
             _XmlDoc.Load(_PathName)
-        Catch ex As Exception
+        Catch ex As Exception When Not System.IO.File.Exists(_PathName)
 
             If Not String.IsNullOrEmpty(defaultXml) Then
                 _XmlDoc.LoadXml(defaultXml)

@@ -39,8 +39,9 @@ Public Class ConfigFileTests
         _Config.Load(Path.Combine(_Temp, "none.xml"), Nothing)
         Assert.Equal("<config></config>", _Config.GetNode(Nothing).OuterXml)
         System.IO.File.WriteAllText(file, "<config><broken>")
-        _Config.Load(file, "")
-        Assert.Equal("<config></config>", _Config.GetNode(Nothing).OuterXml)
+        Assert.Throws(Of Xml.XmlException)(Sub() _Config.Load(file, "<config/>"))
+        Assert.Throws(Of Xml.XmlException)(Sub() _Config.Save(Nothing))
+        Assert.Equal("<config><broken>", System.IO.File.ReadAllText(file))
 
         Assert.Throws(Of Xml.XmlException)(Sub() _Config.Load(Path.Combine(_Temp, "none.xml"), "<config>"))
     End Sub
