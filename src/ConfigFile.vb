@@ -64,7 +64,7 @@ Public Class ConfigFile
     ''' <remarks>
     ''' The target folder must pre-existing. The file must not be locked.
     ''' </remarks>
-    Public Sub [Save](pathName As String)
+    Public Sub Save(pathName As String)
         ' Passing Nothing or an empty string keeps the last path. Before any Load, the Save call
         ' does nothing.
         If Not String.IsNullOrEmpty(pathName) Then
